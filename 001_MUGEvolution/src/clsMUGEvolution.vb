@@ -1681,10 +1681,10 @@ ErrHandler:
 				Exit Function
 			End If
 
+			m_bServerStarted = True
+
 			m_oConnectServerThread = New Thread(AddressOf Me.ServerConnectedThread)
 			m_oConnectServerThread.Start()
-
-			m_bServerStarted = True
 
 			m_oKeepAliveTimer = New Timers.Timer()
 			m_oKeepAliveTimer.Enabled = False

@@ -260,7 +260,7 @@ errhandler:
                 m_sSendErrorToDeviceStr = "Evolution update is required before searches will be processed."
 
                 m_sReferenceIdsHandled.Add(sReferenceId)
-                DoDeviceMessages()
+                SetTimerForDeviceMessages()
                 Exit Function
 
             Else
@@ -306,7 +306,7 @@ errhandler:
             m_oMUGLSUICommon.PurgeOldPrints()
 
             m_bSendErrorToDevice = True
-            DoDeviceMessages()
+            SetTimerForDeviceMessages()
 
             m_LastError = "Please logon on."
             Exit Function
@@ -450,6 +450,11 @@ errhandler:
     End Sub
 
     Private Sub SetTimerForDeviceMessages()
+        'The device's thread calls this too; the timer belongs to the form's thread.
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(New MethodInvoker(AddressOf SetTimerForDeviceMessages))
+            Exit Sub
+        End If
         If TimerDeviceMessage.Enabled Then
             TimerDeviceMessage.Enabled = False
             TimerDeviceMessage.Interval = 100
@@ -961,8 +966,8 @@ errhandler:
             m_oMUGLSUICommon = New clsLSUICommon()
         End If
 
-        If Not (m_Path.EndsWith("\")) Then
-            m_Path = m_Path & "\"
+        If Not (m_Path.EndsWith(Path.DirectorySeparatorChar)) Then
+            m_Path = m_Path & Path.DirectorySeparatorChar
         End If
         m_oMUGLSUICommon.Path = m_Path
 
@@ -1756,7 +1761,7 @@ errhandler:
     End Function
 
     Private Function PutBCCNDeviceInWFLURL(ByRef SerialNumber As Object) As Integer
-        Return PutBCCNDeviceInHTALl(SerialNumber, "FPCaptureWFLBC.url", "FingerLookupWFL.aspx")
+        Return PutBCCNDeviceInURLLl(SerialNumber, "FPCaptureWFLBC.url", "FingerLookupWFL.aspx")
 
     End Function
 
@@ -1795,9 +1800,8 @@ errhandler:
             NextPos = InStr(FirstPos + str1.Length, strSave, """")
             If NextPos > 0 Then
                 Save = True
-                str2 = str2 & Mid(strSave, StartPos, FirstPos + str1.Length - 1)
+                str2 = str2 & Mid(strSave, StartPos, FirstPos + str1.Length - StartPos)
                 str2 = str2 & SerialNumber
-                str2 = str2 & Mid(strSave, NextPos)
                 StartPos = NextPos
                 FirstPos = InStr(StartPos, strSave, str1, CompareMethod.Text)
             Else
@@ -1805,6 +1809,7 @@ errhandler:
             End If
         Loop
         If Save Then
+            str2 = str2 & Mid(strSave, StartPos)
             Using sw As New StreamWriter(sFileName)
                 sw.Write(str2)
                 sw.Flush()
@@ -1848,7 +1853,7 @@ errhandler:
 
         FirstPos = InStr(1, strSave, str1, CompareMethod.Text)
         If FirstPos > 0 Then
-            str2 = Mid(strSave, 1, FirstPos + Len(str1)) & SerialNumber
+            str2 = Mid(strSave, 1, FirstPos + Len(str1) - 1) & SerialNumber
             Save = True
         End If
         If Save Then
