@@ -126,11 +126,14 @@ Public Class FormTests
         Using oRun As New AppRun()
             Using oDevice As EvolutionDevice.EvolutionDevice = oRun.Connect("EVO5005")
                 oRun.Item("TestModeToolStripMenuItem").PerformClick()
-                oRun.Capture(oDevice, "5001", AppRun.Print(2, "hit.wsq"))
+                oRun.Capture(oDevice, "5001", AppRun.Print(2, "hit.wsq"), AppRun.Print(7, "nohit.wsq"))
                 oRun.WaitForStatus("Prints captured but NOT forwarded for a search. (TEST MODE)")
                 Assert.Equal({"5001", "1", "0"}, oRun.Await(oDevice, "SimpleResponse2").Fields)
                 oRun.Capture(oDevice, "5002", AppRun.Print(2, "hit.wsq"))
                 Assert.Equal({"5002", "0", "0"}, oRun.Await(oDevice, "SimpleResponse2").Fields)
+                'A print shown before does not keep the next from being written and shown.
+                oRun.WaitUntil("the second print shown", Function() CType(oRun.Ctl("pbFP1"), PictureBox).Image.Size = New Size(64, 96))
+                Assert.Equal(7222, New FileInfo(Path.Combine(oRun.WorkDir, "FP1.BMP")).Length)
             End Using
             Assert.Empty(SubmitFiles(oRun, "*.*"))
         End Using

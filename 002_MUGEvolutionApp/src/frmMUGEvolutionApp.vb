@@ -2060,15 +2060,13 @@ errhandler:
 
         If Len(m_FP1File) > 0 Then
             If System.IO.File.Exists(m_FP1File) Then
-                pbFP1.ImageLocation = m_FP1File
-                pbFP1.Load()
+                pbFP1.Load(m_FP1File)
             End If
         End If
 
         If Len(m_FP2File) > 0 Then
             If System.IO.File.Exists(m_FP2File) Then
-                pbFP2.ImageLocation = m_FP2File
-                pbFP2.Load()
+                pbFP2.Load(m_FP2File)
             End If
         End If
 
