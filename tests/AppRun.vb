@@ -135,17 +135,9 @@ Public Class AppRun
 
     ''' <summary>Connects a device, retrying until the program's listener is up.</summary>
     Public Shared Function NewDevice(ByVal iPort As Integer, ByVal sSerial As String) As EvolutionDevice.EvolutionDevice
-        Dim dEnd As Date = Now.AddSeconds(15)
-        While True
-            Dim oDevice As New EvolutionDevice.EvolutionDevice(iPort, sSerial)
-            Try
-                oDevice.Connect()
-                Return oDevice
-            Catch ex As SocketException When Now < dEnd
-                Thread.Sleep(200)
-            End Try
-        End While
-        Return Nothing
+        Dim oDevice As New EvolutionDevice.EvolutionDevice(iPort, sSerial)
+        oDevice.Connect(DateTime.UtcNow.AddSeconds(15))
+        Return oDevice
     End Function
 
     ''' <summary>Connects a device once the program listens, sends its version, and waits for the config the program pushes.</summary>

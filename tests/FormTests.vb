@@ -157,14 +157,19 @@ Public Class FormTests
         End Using
     End Sub
 
+    ''' <summary>Fills the logon form and clicks OK.</summary>
+    Private Shared Function LogonAs(ByVal sUser As String, ByVal sPassword As String) As Action(Of Form)
+        Return Sub(oLogon)
+                   oLogon.Controls("txtUserName").Text = sUser
+                   oLogon.Controls("txtPassword").Text = sPassword
+                   CType(oLogon.Controls("btnOK"), Button).PerformClick()
+               End Sub
+    End Function
+
     <Fact>
     Public Sub LogonChecksTheUserWithTheFPSServer()
         Using oRun As New AppRun("PromptForUserName=ON" & vbLf & "FPSURL={SOAP}/FPS")
-            oRun.Answer("frmLogon", Sub(oLogon)
-                                        oLogon.Controls("txtUserName").Text = "officer"
-                                        oLogon.Controls("txtPassword").Text = "secret"
-                                        CType(oLogon.Controls("btnOK"), Button).PerformClick()
-                                    End Sub)
+            oRun.Answer("frmLogon", LogonAs("officer", "secret"))
             oRun.WaitForStatus("Logon was successful. Welcome 'officer'.")
             Using oDevice As EvolutionDevice.EvolutionDevice = oRun.Connect("EVO7007")
                 oRun.Capture(oDevice, "7001", AppRun.Print(2, "hit.wsq"))
@@ -176,11 +181,7 @@ Public Class FormTests
     <Fact>
     Public Sub FailedLogonRefusesCaptures()
         Using oRun As New AppRun("PromptForUserName=ON" & vbLf & "FPSURL={SOAP}/FPS")
-            oRun.Answer("frmLogon", Sub(oLogon)
-                                        oLogon.Controls("txtUserName").Text = "officer"
-                                        oLogon.Controls("txtPassword").Text = "wrong"
-                                        CType(oLogon.Controls("btnOK"), Button).PerformClick()
-                                    End Sub)
+            oRun.Answer("frmLogon", LogonAs("officer", "wrong"))
             oRun.Answer("MessageBoxForm", Sub(oBox) oBox.DialogResult = DialogResult.OK)
             oRun.Answer("frmLogon", Sub(oLogon) CType(oLogon.Controls("btnCancel"), Button).PerformClick())
             oRun.WaitForStatus("Logon was NOT successful.")

@@ -100,6 +100,25 @@ namespace EvolutionDevice
             _reader.Start();
         }
 
+        // connects, retrying until the program listens; past the deadline the last SocketException is thrown
+        public void Connect(DateTime deadline)
+        {
+            while (true)
+            {
+                try
+                {
+                    Connect();
+                    return;
+                }
+                catch (SocketException)
+                {
+                    if (DateTime.UtcNow > deadline)
+                        throw;
+                    Thread.Sleep(200);
+                }
+            }
+        }
+
         public bool SendBlueIDVersion(int version)
         {
             var data = new MemoryStream();

@@ -66,22 +66,14 @@ namespace EvolutionDevice
 
             DateTime deadline = DateTime.UtcNow.AddSeconds(timeout);
             var device = new EvolutionDevice(port, serial);
-            while (true)
+            try
             {
-                try
-                {
-                    device.Connect();
-                    break;
-                }
-                catch (SocketException)
-                {
-                    if (DateTime.UtcNow > deadline)
-                    {
-                        Console.WriteLine("could not connect to 127.0.0.1:" + port);
-                        return 1;
-                    }
-                    Thread.Sleep(500);
-                }
+                device.Connect(deadline);
+            }
+            catch (SocketException)
+            {
+                Console.WriteLine("could not connect to 127.0.0.1:" + port);
+                return 1;
             }
             Console.WriteLine("connected to 127.0.0.1:" + port);
 
