@@ -83,6 +83,10 @@ Public Class DeviceTests
             File.WriteAllBytes(sFirmware, oImage)
             Assert.Equal(0, m_Evolution.SendFirmwareUpdateFile(sFirmware))
             Assert.Equal(oImage, File.ReadAllBytes(Path.Combine(m_Dir, "inbox", "fw.apk")))
+
+            'A send the device refuses with a NAK fails.
+            oDevice.AcknowledgeRequests = False
+            Assert.Equal(1, m_Evolution.SendSimpleResponse("17", 0))
         End Using
         WaitUntil(Function() Not m_Evolution.IsConnected(), 60)
     End Sub

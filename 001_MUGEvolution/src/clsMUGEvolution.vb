@@ -83,6 +83,7 @@ ErrHandler:
 ErrHandler:
 		m_sLastError = "Error (" & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & "." & Reflection.MethodInfo.GetCurrentMethod.Name & "): " & Err.Number & " - " & Err.Description
 		AppendFile = 1
+		If Not oFs Is Nothing Then oFs.Close()
 	End Function
 
 	Private Function WriteFile(ByRef FileName As String, ByRef FileData() As Byte) As Integer
@@ -102,6 +103,7 @@ ErrHandler:
 ErrHandler:
 		m_sLastError = "Unable to write '" & FileName & "' ERROR: " & Err.Description
 		WriteFile = 1
+		If Not oFs Is Nothing Then oFs.Close()
 	End Function
 
 	Private Sub LogToFile(ByVal sLogStr As String)
@@ -264,8 +266,9 @@ ErrHandler:
 
 		If oData Is Nothing Then
 			RaiseEvent PrintsError("Invalid buffer received (null)")
+			Exit Sub
 		Else
-			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short)")
+			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short)") : Exit Sub
 		End If
 
 		iDataLength = 50
@@ -280,7 +283,7 @@ ErrHandler:
 		sACN = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
 		If sACN.Equals("TwoPrintsCaptured") Then
 			iCharsToRead = iTwoPrintsCapturedLength
-			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")")
+			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")") : Exit Sub
 
 			iDataLength = 50
 			ReDim oFinger1Buf(iDataLength - 1)
@@ -377,7 +380,7 @@ ErrHandler:
 			RaiseEvent PrintsComplete(sSerialNumber, sReferenceId, 2, oPositions, oImagesBuf)
 		ElseIf sACN.Equals("OnePrintCaptured") Then
 			iCharsToRead = iOnePrintCapturedLength
-			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")")
+			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")") : Exit Sub
 
 			iDataLength = 50
 			ReDim oFinger1Buf(iDataLength - 1)
@@ -441,7 +444,7 @@ ErrHandler:
 			RaiseEvent PrintsComplete(sSerialNumber, sReferenceId, 1, oPositions, oImagesBuf)
 		ElseIf sACN.Equals("BlueIDVersion") Then
 			iCharsToRead = iBlueIDVersionLength
-			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")")
+			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")") : Exit Sub
 
 			iDataLength = 50
 			ReDim oFinger1Buf(iDataLength - 1)
@@ -1480,7 +1483,9 @@ ErrHandler:
 		Private m_iStatusResponseSecondsInterval As Integer = 20
 		Private m_bWaitingForStatusResponse As Boolean = False
 		Private m_bWaitingForACK As Boolean = False
+		Private m_bNAKReceived As Boolean = False
 		Private m_iValidationCode As UInt32 = 0
+		Private m_oWriteLock As New Object
 
 		Private Const VALIDATIONCODEFILENAME As String = "LastValidationCode.ini"
 		Private Const LOGFILENAME As String = "MUGEvolution.log"
@@ -1583,6 +1588,7 @@ ErrHandler:
 ErrHandler:
 			m_sLastError = "Error (" & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & "." & Reflection.MethodInfo.GetCurrentMethod.Name & "): " & Err.Number & " - " & Err.Description
 			AppendFile = 1
+			If Not oFs Is Nothing Then oFs.Close()
 		End Function
 
 
@@ -1661,6 +1667,7 @@ ErrHandler:
 ErrHandler:
 			m_sLastError = "Error (" & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & "." & Reflection.MethodInfo.GetCurrentMethod.Name & "): " & Err.Number & " - " & Err.Description
 			ReadFile = 1
+			If Not oFs Is Nothing Then oFs.Close()
 		End Function
 
 		Public Function StartServer(ByVal sUUID As String) As Integer
@@ -1708,7 +1715,7 @@ ErrHandler:
 
 			m_bServerStarted = False
 
-			If Not m_oConnectServerThread Is Nothing Then m_oConnectServerThread.Abort()
+			If Not m_oConnectServerThread Is Nothing AndAlso Not m_oConnectServerThread Is Thread.CurrentThread Then m_oConnectServerThread.Abort()
 
 			m_bConnected = False
 			Call DoDisconnect()
@@ -1846,6 +1853,7 @@ ErrHandler:
 					iRet = HandleInputMessage(bInputMessage)
 					If iRet <> 0 Then
 						m_bConnected = False
+						RaiseEvent ClientDisconnected()
 						DoDisconnect()
 						Thread.Sleep(m_iPollDelay)
 						DoConnect()
@@ -2052,10 +2060,10 @@ ErrHandler:
 
 						If m_iValidationCode = iMessageValidationCode Then
 							RaiseEvent PublishMessage("ACK received for request (SC = " & iMessageSC & ").")
+							m_bWaitingForACK = False
 						Else
 							RaiseEvent PublishMessage("ACK received for ?other? request (SC = " & iMessageSC & ").")
 						End If
-						m_bWaitingForACK = False
 					End If
 
 				Case EnumFC.FC18_NAK
@@ -2064,10 +2072,11 @@ ErrHandler:
 
 						If m_iValidationCode = iMessageValidationCode Then
 							RaiseEvent PublishMessage("NAK received from NCIC for request (SC = " & iMessageSC & ").")
+							m_bNAKReceived = True
+							m_bWaitingForACK = False
 						Else
 							RaiseEvent PublishMessage("NAK received from NCIC for ?other? request (SC = " & iMessageSC & ").")
 						End If
-						m_bWaitingForACK = False
 					End If
 
 				Case EnumFC.FC33_StatusRequest
@@ -2228,6 +2237,7 @@ ErrHandler:
 							End If
 						Else
 							iExpectedSTAPCharValue = &HFF
+							If oData(0) = &HFF Then iExpectedSTAPCharValue = &H0
 						End If
 
 						If bFoundSTAP Then
@@ -2562,16 +2572,17 @@ ErrHandler:
 			' send message
 			LogToFile("SendStatusRequest (" & iValidationCode.ToString() & ")")
 
+			' set wait vars before the write, as the response may come at once
+			m_bWaitingForStatusResponse = True
+
 			iRet = WriteMessageOut(oMessage, "sreq")
 			If iRet <> 0 Then
+				m_bWaitingForStatusResponse = False
 				LogToFile("SendStatusRequest err: " & m_sLastError)
 				SendStatusRequestMessage = 1
 				Exit Function
 			End If
 			LogToFile("SendStatusRequest (" & iValidationCode.ToString() & ") sent")
-
-			' set wait vars
-			m_bWaitingForStatusResponse = True
 
 			iResponsePollCounter = (iTotalResponseWaitSeconds * (1000 / iResponseSleepMilliSeconds))
 
@@ -2779,16 +2790,20 @@ ErrHandler:
 
 			' send message
 			LogToFile("DataSend (" & iValidationCode.ToString() & ")")
+
+			' set wait vars before the write, as the ACK may come at once
+			m_iValidationCode = iValidationCode
+			m_bNAKReceived = False
+			m_bWaitingForACK = True
+
 			iRet = WriteMessageOut(oMessage, "wd")
 			If iRet <> 0 Then
+				m_bWaitingForACK = False
 				LogToFile("DataSend err: " & m_sLastError)
 				DataSend = 1
 				Exit Function
 			End If
 			LogToFile("DataSend (" & iValidationCode.ToString() & ") success: wait for ACK")
-
-			' set wait vars
-			m_bWaitingForACK = True
 
 			If oMessage.Length > (1000 * 1000) Then iTotalResponseWaitSeconds = (5 * 60)
 
@@ -2805,6 +2820,14 @@ ErrHandler:
 
 				m_bWaitingForACK = False
 				m_sLastError = "Timeout waiting for ACK response."
+				DataSend = 1
+				Exit Function
+			End If
+
+			If m_bNAKReceived Then
+				LogToFile("DataSend (" & iValidationCode.ToString() & "): NAK")
+
+				m_sLastError = "NAK received for request."
 				DataSend = 1
 				Exit Function
 			End If
@@ -2832,7 +2855,9 @@ ErrHandler:
 
 			LogToFile("Write out ...")
 			LogToFile("oSendMessage.Length = " & oSendMessage.Length.ToString())
-			m_oStream.Write(oSendMessage, 0, oSendMessage.Length)
+			SyncLock m_oWriteLock
+				m_oStream.Write(oSendMessage, 0, oSendMessage.Length)
+			End SyncLock
 			LogToFile("Write out success")
 
 			WriteMessageOut = 0

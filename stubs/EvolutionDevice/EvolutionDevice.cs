@@ -1,7 +1,8 @@
 // Stand-in for the MUG Evolution handheld fingerprint device. It is a stand-in used to run and test the
 // program on this machine: it connects over TCP to 127.0.0.1 (where the InTheHand.Net stand-in puts the
 // program's RFCOMM listener), speaks the program's packet protocol from the device's side, sends its
-// BlueID version and print captures, and answers the program's requests (ACK) and status requests.
+// BlueID version and print captures, and answers the program's requests (ACK, or NAK when it refuses them)
+// and status requests.
 //
 // Packet: FF 00 AA 55 | block length Int32 (whole packet) | header length Int16 = 16 | FC Int16 |
 //         validation code Int32 | data length Int32 | SC Int16 | destination Int16 = 1 | data | 55 AA 00 FF
@@ -68,6 +69,7 @@ namespace EvolutionDevice
         private readonly Dictionary<int, bool?> _acks = new Dictionary<int, bool?>();
 
         public bool AnswerStatusRequests = true;
+        public bool AcknowledgeRequests = true;
 
         public EvolutionDevice(int port, string serial)
         {
@@ -240,7 +242,7 @@ namespace EvolutionDevice
             switch (fc)
             {
                 case FC_Request:
-                    Write(BuildPacket(FC_ACK, code, null));
+                    Write(BuildPacket(AcknowledgeRequests ? FC_ACK : FC_NAK, code, null));
                     DeviceMessage message = Parse(data);
                     lock (_lock)
                     {
