@@ -29,6 +29,7 @@ Public Class FormTests
 
     <Fact>
     Public Sub CaptureIsShownSubmittedAndTheSerialStored()
+        'The serial goes into the pages' links escaped, as a query value.
         Using oRun As New AppRun()
             Dim sWBC As String = Path.Combine(oRun.WorkDir, "FPCaptureWBC.hta")
             Dim sWFL As String = Path.Combine(oRun.WorkDir, "FPCaptureWFLBC.hta")
@@ -38,7 +39,7 @@ Public Class FormTests
             File.WriteAllText(sWFL, "<a href=""http://srv/FingerLookupWFL.aspx?Device=OLD"">look up</a>" & vbCrLf)
             File.WriteAllText(sURL, "[InternetShortcut]" & vbCrLf & "URL=http://srv/FingerLookupWFL.aspx?Device=OLD")
 
-            Using oDevice As EvolutionDevice.EvolutionDevice = oRun.Connect("EVO2002")
+            Using oDevice As EvolutionDevice.EvolutionDevice = oRun.Connect("EVO&2002")
                 Assert.Equal("Evolution: Connected", oRun.Item("ttsEvolutionStatus").Text)
                 Assert.Equal({"2", "2", "RI,RM,LI,LM", "10"}, oDevice.WaitFor("SendConfig", 0).Fields)
                 Assert.Equal("False", oDevice.WaitFor("SendConfigShowNameColumn", 0).Fields(0))
@@ -54,14 +55,14 @@ Public Class FormTests
                 End Using
 
                 oRun.WaitUntil("the submission", Function() SubmitFiles(oRun, "*.REQ").Length = 1)
-                Assert.Single(SubmitFiles(oRun, "*.SNNEVO2002.UNQ2002.*.RI.BMP"))
+                Assert.Single(SubmitFiles(oRun, "*.SNNEVO&2002.UNQ2002.*.RI.BMP"))
                 Assert.Single(SubmitFiles(oRun, "*.LI.BMP"))
                 Assert.Equal("2002", File.ReadAllText(SubmitFiles(oRun, "*.REQ")(0)))
             End Using
 
-            Assert.Equal(sHTA.Replace("OLD1", "EVO2002").Replace("OLD2", "EVO2002"), File.ReadAllText(sWBC))
-            Assert.Equal("<a href=""http://srv/FingerLookupWFL.aspx?Device=EVO2002"">look up</a>" & vbCrLf, File.ReadAllText(sWFL))
-            Assert.Equal("[InternetShortcut]" & vbCrLf & "URL=http://srv/FingerLookupWFL.aspx?Device=EVO2002", File.ReadAllText(sURL))
+            Assert.Equal(sHTA.Replace("OLD1", "EVO%262002").Replace("OLD2", "EVO%262002"), File.ReadAllText(sWBC))
+            Assert.Equal("<a href=""http://srv/FingerLookupWFL.aspx?Device=EVO%262002"">look up</a>" & vbCrLf, File.ReadAllText(sWFL))
+            Assert.Equal("[InternetShortcut]" & vbCrLf & "URL=http://srv/FingerLookupWFL.aspx?Device=EVO%262002", File.ReadAllText(sURL))
         End Using
     End Sub
 
@@ -97,7 +98,7 @@ Public Class FormTests
 
     <Fact>
     Public Sub FPSSearchGivesHitPossibleHitAndNoHit()
-        Using oRun As New AppRun("FPSURL={SOAP}/FPS")
+        Using oRun As New AppRun("FPSURL={SOAP}/FPS", "Possible Hit Prompts=Caution,Armed" & vbLf & "Possible Hit Values=YES,YES")
             Using oDevice As EvolutionDevice.EvolutionDevice = oRun.Connect("EVO4004")
                 Dim oPicture1() As Byte = File.ReadAllBytes(Path.Combine(AppRun.RepoDir, "stubs", "data", "fps", "rec1", "picture.bmp"))
                 Dim oPicture2() As Byte = File.ReadAllBytes(Path.Combine(AppRun.RepoDir, "stubs", "data", "fps", "rec2", "picture.bmp"))
@@ -117,6 +118,10 @@ Public Class FormTests
                 oRun.Capture(oDevice, "4003", AppRun.Print(3, "nohit.wsq"))
                 Assert.Equal({"4003", "0", "0"}, oRun.Await(oDevice, "SimpleResponse2").Fields)
                 oRun.WaitForStatus("NO HIT")
+
+                'A hit beside a possible hit that matches two prompts is a hit.
+                oRun.Capture(oDevice, "4004", AppRun.Print(2, "hit.wsq"), AppRun.Print(7, "possible.wsq"))
+                Assert.Equal({"4004", "1", "0"}, oRun.Await(oDevice, "ImageResponse2").Fields.Take(3))
             End Using
         End Using
     End Sub

@@ -277,6 +277,7 @@ Public Class clsLSUICommon
 Err_Renamed:
         ' On failure the function returns False, and oFileContents and lLength may be partly set.
         m_sLastError = "Error (" & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & "." & System.Reflection.MethodBase.GetCurrentMethod.Name & ") - " & sPhase & ": " & Err.Number & " - " & Err.Description
+        If Not fFile Is Nothing Then fFile.Close()
     End Function
 
 End Class

@@ -741,6 +741,7 @@ errhandler:
         iRetVal = DoDeviceMessages()
         If iRetVal <> 0 Then
             m_ScreenLog.PostMessageToForm(m_LastError, lblStatus)
+            TimerDeviceMessage.Enabled = True
             Exit Sub
         End If
 
@@ -942,6 +943,7 @@ errhandler:
 errhandler:
         m_LastError = "Error (TimerProcess): " & Err.Number & " - " & Err.Description
         m_ScreenLog.PostMessageToForm(m_LastError, lblStatus)
+        TimerProcess.Enabled = True
     End Sub
 
     Private Function Init() As Integer
@@ -1590,6 +1592,8 @@ errhandler:
                                     Exit For
                                 End If
                             Next
+                            'A hit counts once, however many of its fields match.
+                            If l <= UBound(m_sPossibleHitPrompts) Then Exit For
                         Next
 
                     Next
@@ -1674,6 +1678,7 @@ errhandler:
         Return 0
 errhandler:
         m_LastError = "Unable to write '" & FileName & "' ERROR: " & Err.Description
+        If Not FileStrm Is Nothing Then FileStrm.Close()
         Exit Function
 
     End Function
@@ -1801,7 +1806,7 @@ errhandler:
             If NextPos > 0 Then
                 Save = True
                 str2 = str2 & Mid(strSave, StartPos, FirstPos + str1.Length - StartPos)
-                str2 = str2 & SerialNumber
+                str2 = str2 & Uri.EscapeDataString(SerialNumber)
                 StartPos = NextPos
                 FirstPos = InStr(StartPos, strSave, str1, CompareMethod.Text)
             Else
@@ -1853,7 +1858,7 @@ errhandler:
 
         FirstPos = InStr(1, strSave, str1, CompareMethod.Text)
         If FirstPos > 0 Then
-            str2 = Mid(strSave, 1, FirstPos + Len(str1) - 1) & SerialNumber
+            str2 = Mid(strSave, 1, FirstPos + Len(str1) - 1) & Uri.EscapeDataString(SerialNumber)
             Save = True
         End If
         If Save Then
@@ -2091,6 +2096,7 @@ errhandler:
 
 errhandler:
         m_LastError = "Unable to read '" & FileName & "' ERROR: " & Err.Description
+        If Not FileStrm Is Nothing Then FileStrm.Close()
         Exit Function
 
     End Function
@@ -2108,6 +2114,7 @@ errhandler:
 
 errhandler:
         m_LastError = "Unable to read '" & sFileName & "' (*) ERROR: " & Err.Description
+        If Not streader Is Nothing Then streader.Close()
         Exit Function
 
     End Function
