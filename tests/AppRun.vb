@@ -30,7 +30,7 @@ Public Class AppRun
         Directory.CreateDirectory(Path.Combine(FioRoot, "Submit"))
         Directory.CreateDirectory(Inbox)
         File.WriteAllText(Path.Combine(FioRoot, "MUGEvolutionAppSrv.cfg"), SetKeys(File.ReadAllText(Path.Combine(RepoDir, "stubs", "data", "fio", "MUGEvolutionAppSrv.cfg")), sServerCfgLines))
-        File.WriteAllText(Path.Combine(WorkDir, "MUGEvolutionApp.ini"), SetKeys(File.ReadAllText(Path.Combine(RepoDir, "002_MUGEvolutionApp", "src", "MUGEvolutionApp.ini")), "FIOURL={SOAP}/FIO" & vbLf & sIniLines))
+        File.WriteAllText(Path.Combine(WorkDir, "MUGEvolutionApp.ini"), SetKeys(File.ReadAllText(Path.Combine(RepoDir, "MUGEvolutionApp", "src", "MUGEvolutionApp.ini")), "FIOURL={SOAP}/FIO" & vbLf & sIniLines))
         Environment.SetEnvironmentVariable("BLUETOOTH_PORT", BtPort.ToString())
         Environment.SetEnvironmentVariable("OBEX_INBOX", Inbox)
         m_Servers = New Servers.SoapServers(CInt(New Uri(SoapUrl).Port), FioRoot, Path.Combine(RepoDir, "stubs", "data", "fps"))
