@@ -131,7 +131,7 @@ ErrHandler:
 	End Sub
 
 	Public Function IsConnected() As Boolean
-		Const PROCEDURENAME As String = "StartListening"
+		Const PROCEDURENAME As String = "IsConnected"
 
 		IsConnected = m_bConnected
 	End Function
@@ -234,9 +234,9 @@ ErrHandler:
 		Dim iVersion As Integer = -1
 		Dim sSerialNumber As String = String.Empty
 
+		Dim oFieldBuf() As Byte
 		Dim oFinger1Buf() As Byte
 		Dim oFinger2Buf() As Byte
-		Dim oFinger3Buf() As Byte
 
 		Dim iRet As Integer
 		Dim iBytesRead As Integer
@@ -271,67 +271,67 @@ ErrHandler:
 			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short)") : Exit Sub
 		End If
 
-		iDataLength = 50
-		ReDim oFinger1Buf(iDataLength - 1)
-		iRet = PerformBufferCopy("DataReceived acn", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+		iDataLength = iACNLength
+		ReDim oFieldBuf(iDataLength - 1)
+		iRet = PerformBufferCopy("DataReceived acn", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 		If iRet <> 0 Then
 			RaiseEvent PrintsError(m_sLastError)
 			Exit Sub
 		End If
 		iBytesRead += iDataLength
 
-		sACN = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+		sACN = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 		If sACN.Equals("TwoPrintsCaptured") Then
 			iCharsToRead = iTwoPrintsCapturedLength
 			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")") : Exit Sub
 
 			iDataLength = 50
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived did", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived did", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
 
-			sSerialNumber = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sSerialNumber = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 
 			iDataLength = 100
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived ref", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived ref", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
 
-			sReferenceId = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sReferenceId = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 
 			iDataLength = 2
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f1pos", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f1pos", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
-			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 			iFinger1 = CType(sTemp, MUGLiveScan.Fingers)
 
 			iDataLength = 10
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f1len", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f1len", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
-			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 			iFinger1Len = sTemp
 
 			iDataLength = iFinger1Len
-			ReDim oFinger2Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f1buff", oData, oFinger2Buf, iBytesRead, 0, iDataLength)
+			ReDim oFinger1Buf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f1buff", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
@@ -339,30 +339,30 @@ ErrHandler:
 			iBytesRead += iDataLength
 
 			iDataLength = 2
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f2pos", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f2pos", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
-			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 			iFinger2 = CType(sTemp, MUGLiveScan.Fingers)
 
 			iDataLength = 10
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f2len", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f2len", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
-			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 			iFinger2Len = sTemp
 
 			iDataLength = iFinger2Len
-			ReDim oFinger3Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f2buff", oData, oFinger3Buf, iBytesRead, 0, iDataLength)
+			ReDim oFinger2Buf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f2buff", oData, oFinger2Buf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
@@ -374,8 +374,8 @@ ErrHandler:
 			oPositions(1) = iFinger2
 
 			ReDim oImagesBuf(1)
-			oImagesBuf(0) = oFinger2Buf
-			oImagesBuf(1) = oFinger3Buf
+			oImagesBuf(0) = oFinger1Buf
+			oImagesBuf(1) = oFinger2Buf
 
 			RaiseEvent PrintsComplete(sSerialNumber, sReferenceId, 2, oPositions, oImagesBuf)
 		ElseIf sACN.Equals("OnePrintCaptured") Then
@@ -383,52 +383,52 @@ ErrHandler:
 			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")") : Exit Sub
 
 			iDataLength = 50
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived did", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived did", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
 
-			sSerialNumber = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sSerialNumber = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 
 			iDataLength = 100
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived ref", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived ref", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
 
-			sReferenceId = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sReferenceId = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 
 			iDataLength = 2
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f1pos", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f1pos", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
-			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 			iFinger1 = CType(sTemp, MUGLiveScan.Fingers)
 
 			iDataLength = 10
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f1len", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f1len", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
-			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 			iFinger1Len = sTemp
 
 			iDataLength = iFinger1Len
-			ReDim oFinger2Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived f1buff", oData, oFinger2Buf, iBytesRead, 0, iDataLength)
+			ReDim oFinger1Buf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived f1buff", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
@@ -439,7 +439,7 @@ ErrHandler:
 			oPositions(0) = iFinger1
 
 			ReDim oImagesBuf(0)
-			oImagesBuf(0) = oFinger2Buf
+			oImagesBuf(0) = oFinger1Buf
 
 			RaiseEvent PrintsComplete(sSerialNumber, sReferenceId, 1, oPositions, oImagesBuf)
 		ElseIf sACN.Equals("BlueIDVersion") Then
@@ -447,25 +447,25 @@ ErrHandler:
 			If oData.Length < iCharsToRead Then RaiseEvent PrintsError("Invalid buffer received (too short:" & sACN & ")") : Exit Sub
 
 			iDataLength = 50
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived did", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived did", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
 
-			sSerialNumber = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sSerialNumber = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 
 			iDataLength = 10
-			ReDim oFinger1Buf(iDataLength - 1)
-			iRet = PerformBufferCopy("DataReceived ver", oData, oFinger1Buf, iBytesRead, 0, iDataLength)
+			ReDim oFieldBuf(iDataLength - 1)
+			iRet = PerformBufferCopy("DataReceived ver", oData, oFieldBuf, iBytesRead, 0, iDataLength)
 			If iRet <> 0 Then
 				RaiseEvent PrintsError(m_sLastError)
 				Exit Sub
 			End If
 			iBytesRead += iDataLength
-			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFinger1Buf))
+			sTemp = Trim(System.Text.Encoding.ASCII.GetString(oFieldBuf))
 			iVersion = CInt(sTemp)
 
 			RaiseEvent BlueIDVersionReceived(sSerialNumber, iVersion)
@@ -2279,10 +2279,10 @@ ErrHandler:
 			Dim iCurrentReadAttempt As Integer = 1
 			Dim iMaxNumTries As Integer = 5
 			Dim iNumBytesAvailable As Integer = -1
-			Dim ioBlockLengthBytes As Byte()
+			Dim oBlockLengthBytes As Byte()
 			Dim iRet As Integer
 
-			ioBlockLengthBytes = Nothing
+			oBlockLengthBytes = Nothing
 
 			bFoundBlockLength = False
 
@@ -2294,8 +2294,8 @@ ErrHandler:
 				If m_bExtraLog Then LogToFile("ReadBlockLength #" & iCurrentReadAttempt.ToString() & ": " & iNumBytesAvailable.ToString() & " bytes available ...")
 				If iNumBytesAvailable >= BLOCKLENGTHSIZE Then
 					' Read four bytes
-					ReDim ioBlockLengthBytes(3)
-					m_oStream.Read(ioBlockLengthBytes, 0, 4)
+					ReDim oBlockLengthBytes(BLOCKLENGTHSIZE - 1)
+					m_oStream.Read(oBlockLengthBytes, 0, BLOCKLENGTHSIZE)
 
 					bFoundBlockLength = True
 				End If
@@ -2307,10 +2307,10 @@ ErrHandler:
 			End While
 
 			If bFoundBlockLength Then
-				iBlockLength = System.BitConverter.ToInt32(ioBlockLengthBytes, 0)
+				iBlockLength = System.BitConverter.ToInt32(oBlockLengthBytes, 0)
 
-				ReDim Preserve oMessageBytes(UBound(oMessageBytes) + 4)
-				iRet = PerformBufferCopy("ReadBlockLength", ioBlockLengthBytes, oMessageBytes, 0, 4, 4)
+				ReDim Preserve oMessageBytes(UBound(oMessageBytes) + BLOCKLENGTHSIZE)
+				iRet = PerformBufferCopy("ReadBlockLength", oBlockLengthBytes, oMessageBytes, 0, 4, BLOCKLENGTHSIZE)
 				If iRet <> 0 Then
 					ReadBlockLength = 1
 					Exit Function
@@ -2659,7 +2659,6 @@ ErrHandler:
 			iBufIndex = 0
 
 			oTempData = Nothing
-			iBufIndex = 0
 			iMsgLen = 28
 			ReDim oMessage(iMsgLen - 1)
 
@@ -2669,7 +2668,7 @@ ErrHandler:
 			oMessage(2) = &HAA
 			oMessage(3) = &H55
 			sMethodName = "blocklen"
-			oTempData = System.BitConverter.GetBytes(Convert.ToInt32(iMsgLen))
+			oTempData = System.BitConverter.GetBytes(iMsgLen)
 			oMessage(4) = oTempData(0)
 			oMessage(5) = oTempData(1)
 			oMessage(6) = oTempData(2)
@@ -2690,7 +2689,7 @@ ErrHandler:
 			oMessage(14) = oTempData(2)
 			oMessage(15) = oTempData(3)
 			sMethodName = "datalen"
-			oTempData = System.BitConverter.GetBytes(Convert.ToInt32(iDataLen))
+			oTempData = System.BitConverter.GetBytes(iDataLen)
 			oMessage(16) = oTempData(0)
 			oMessage(17) = oTempData(1)
 			oMessage(18) = oTempData(2)
@@ -2731,10 +2730,9 @@ ErrHandler:
 			iBufIndex += 1
 
 			' set block len (again)
-			iMsgLen = iBufIndex - 1
 			sMethodName = "setblocklen"
 			iMsgLen = oMessage.Length
-			oTempData = System.BitConverter.GetBytes(Convert.ToInt32(iMsgLen))
+			oTempData = System.BitConverter.GetBytes(iMsgLen)
 			oMessage(4) = oTempData(0)
 			oMessage(5) = oTempData(1)
 			oMessage(6) = oTempData(2)
@@ -2742,7 +2740,7 @@ ErrHandler:
 
 			sMethodName = "setdatalen"
 			' set datalen (again)
-			oTempData = System.BitConverter.GetBytes(Convert.ToInt32(iDataLen))
+			oTempData = System.BitConverter.GetBytes(iDataLen)
 			oMessage(16) = oTempData(0)
 			oMessage(17) = oTempData(1)
 			oMessage(18) = oTempData(2)
