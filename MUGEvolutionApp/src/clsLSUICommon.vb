@@ -252,7 +252,7 @@ Public Class clsLSUICommon
         Dim sPhase As String
 
         ReadFile = False
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrHandler
 
 
         ' sPhase names the step that failed, so the error text shows where it stopped. For
@@ -274,7 +274,7 @@ Public Class clsLSUICommon
 
         ReadFile = True
         Exit Function
-Err_Renamed:
+ErrHandler:
         ' On failure the function returns False, and oFileContents and lLength may be partly set.
         m_sLastError = "Error (" & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & "." & System.Reflection.MethodBase.GetCurrentMethod.Name & ") - " & sPhase & ": " & Err.Number & " - " & Err.Description
         If Not fFile Is Nothing Then fFile.Close()

@@ -472,7 +472,7 @@ errhandler:
         Dim iRetVal As Integer
         Dim iNextTimer As Long
         Dim sDisplayText As String = String.Empty
-        Dim bImageToSend() As Byte = Nothing
+        Dim oImageToSend() As Byte = Nothing
         Dim iResponseFlag As Integer
         Dim iImageResponseFlag As Integer
         Dim iSendConfigResponseFlag As Integer
@@ -538,7 +538,7 @@ errhandler:
 
             If m_ImageFound Then
                 If m_Image IsNot Nothing Then
-                    bImageToSend = m_Image
+                    oImageToSend = m_Image
                     bImage = True
                 End If
             End If
@@ -551,7 +551,7 @@ errhandler:
 
             If m_ImageFound Then
                 If m_Image IsNot Nothing Then
-                    bImageToSend = m_Image
+                    oImageToSend = m_Image
                     bImage = True
                 End If
             End If
@@ -597,7 +597,7 @@ errhandler:
 
                         If bImage Then
                             If m_bDebug Then Me.AddLastPrintsStatus("Send ImageResponse2 to device")
-                            iRetVal = m_oMUGEvolution.SendImageResponse2(m_sSendDeviceReferenceId, iResponseFlag, iImageResponseFlag, bImageToSend)
+                            iRetVal = m_oMUGEvolution.SendImageResponse2(m_sSendDeviceReferenceId, iResponseFlag, iImageResponseFlag, oImageToSend)
                         Else
                             If m_bDebug Then Me.AddLastPrintsStatus("Send SimpleResponse2 to device")
                             iRetVal = m_oMUGEvolution.SendSimpleResponse2(m_sSendDeviceReferenceId, iResponseFlag, iImageResponseFlag)
@@ -977,7 +977,6 @@ errhandler:
         Dim bCFGRead As Boolean
         Dim oBuffer() As Byte
         Dim objFIO As FIO.FIOService
-        Dim bMultiplie As Boolean
 
         objCFG.OpenCfgFile(m_Path & m_CfgLocalFile)
 
@@ -1380,7 +1379,7 @@ errhandler:
         Dim sFile As String
         Dim iReplies As Integer
         Dim oMessage As clsMessage
-        Dim bFileExits As Boolean
+        Dim bFileExists As Boolean
         Dim sResp As String
 
         CheckForMessages = 1
@@ -1404,7 +1403,7 @@ errhandler:
             m_sSendDeviceReferenceId = oMessage.UniqueId
             objFIOC = New FIOC.clsFIOC
             objFIOC.URL = m_FIOURL
-            iRetVal = objFIOC.FileExists(m_SubmitDir & sMessageId & ".TXT", bFileExits)
+            iRetVal = objFIOC.FileExists(m_SubmitDir & sMessageId & ".TXT", bFileExists)
             If iRetVal <> 0 Then
                 'server problem...
                 m_LastError = FIOCError(objFIOC.LastError)
@@ -1414,7 +1413,7 @@ errhandler:
                 ServerConnected()
                 m_ServerConnectFailureCount = 0
             End If
-            If bFileExits = False Then
+            If bFileExists = False Then
                 CheckForMessages = 0
                 Exit Function
             End If
@@ -2127,14 +2126,14 @@ errhandler:
         Dim objFIOC As FIOC.clsFIOC
         Dim iRetVal As Integer
         Dim sText As String
-        Dim lSerialNumber As Long
+        Dim lReferenceId As Long
         Dim sSerialNumber As String
         Dim objFileInfo As FileInfo
         Dim sMessageId As String
         Dim sResponseFile As String
         Dim sPrefix As String
         Dim sBMPFile As String
-        Dim sWSQText As String
+        Dim sReferenceId As String
 
         CheckQueue = 1
 
@@ -2211,12 +2210,12 @@ errhandler:
                     Exit Function
                 End If
 
-                iRetVal = ReadFile(sFiles(i), sWSQText)
+                iRetVal = ReadFile(sFiles(i), sReferenceId)
                 If iRetVal <> 0 Then
                     Exit Function
                 End If
 
-                lSerialNumber = CLng(sWSQText)
+                lReferenceId = CLng(sReferenceId)
 
                 iRetVal = SendFile(m_SubmitDir & objFileInfo.Name, oBuffer)
                 If iRetVal <> 0 Then
@@ -2251,7 +2250,7 @@ errhandler:
                     oMessage = New clsMessage
                     sMessageId = Mid(objFileInfo.Name, 1, Len(objFileInfo.Name) - 4)
                     oMessage.MessageId = sMessageId
-                    oMessage.UniqueId = CStr(lSerialNumber)
+                    oMessage.UniqueId = CStr(lReferenceId)
                     m_MessageList.AddRec(oMessage)
                 End If
             End If
@@ -2311,8 +2310,7 @@ errhandler:
         Dim sDeviceISOFileJudgement As String = ""
         Dim iDeviceJudgementFinger As Integer = 0
         Dim oDeviceISOJudgement() As Byte
-        Dim sServerResponseWSQText As String
-        Dim sServerResponseFile As String = String.Empty
+        Dim sReferenceId As String = String.Empty
 
         ReDim oDeviceISO(0)
         ReDim oDeviceISOJudgement(0)
@@ -2326,11 +2324,10 @@ errhandler:
             objFileInfo = New FileInfo(sFiles(i))
             If objFileInfo.Extension = ".RQW" Then
                 'found the request file to process.
-                iRetVal = ReadFile(sFiles(i), sServerResponseWSQText)
+                iRetVal = ReadFile(sFiles(i), sReferenceId)
                 If iRetVal <> 0 Then
                     Exit Function
                 End If
-                sServerResponseFile = sServerResponseWSQText
                 bFileFound = True
                 sFileBase = objFileInfo.Name
             End If
@@ -2545,7 +2542,7 @@ errhandler:
         Dim oMessage As clsMessage
         oMessage = New clsMessage
         oMessage.MessageId = sMessageId
-        oMessage.UniqueId = sServerResponseFile
+        oMessage.UniqueId = sReferenceId
         m_MessageList.AddRec(oMessage)
 
         'Delete all print files associated with this request.
